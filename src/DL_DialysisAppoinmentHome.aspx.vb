@@ -209,7 +209,7 @@ Partial Class DL_DialysisAppoinmentHome
                                 dtDialysisInfo = objDiaBLL.GetDialysisVisits(CStr(dr(0)("DV_SLNO")), "")
                                 strMachines &= " data-Dvslno='" & dr(0)("DV_SLNO") & "'"
                                 strMachines &= " data-PtNo='" & dr(0)("PT_NO") & "'"
-                                strMachines &= " data-PrReq='" & dtDialysisInfo(0)("DVC_PENDTEST") & "'"
+                                strMachines &= " data-PrReq='" & dtDialysisInfo.Rows(0)("DVC_PENDTEST") & "'"
 
                                 If Not IsDBNull(dr(0)("DBC_MARK")) Then
                                     If dr(0)("DBC_MARK") = "Y" Then

@@ -1,0 +1,6 @@
+Namespace Cylaza.Sysatro.CAS.Core
+
+    Public Class UserProfileBLL
+    End Class
+
+End Namespace

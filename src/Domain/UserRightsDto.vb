@@ -1,0 +1,7 @@
+Namespace Cylaza.Sysatro.CAS.Domain
+
+    Public Class UserRightsDto
+        Public Property Delete As Boolean
+    End Class
+
+End Namespace
