@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
-# The dialysis appointment page on this machine: bash site.sh start | stop | test
+# The dialysis appointment page on this machine: bash site.sh start | stop | test | install
 #   start: installs what is missing, starts PostgreSQL (role, database and db/schema.sql on first use),
 #          builds, serves the site (fastcgi-mono-server4 behind nginx) and prints the page's address.
+#   install: only the install.
 #   test:  the same without the install, then the tests; stops what it started; ends with "N passed, N failed".
 set -eu
 cd "$(dirname "$0")"
@@ -95,5 +96,6 @@ case "${1:-}" in
     start) install; database; serve ;;
     stop) stop ;;
     test) run_tests ;;
-    *) echo "usage: bash site.sh start | stop | test" >&2; exit 2 ;;
+    install) install ;;
+    *) echo "usage: bash site.sh start | stop | test | install" >&2; exit 2 ;;
 esac
