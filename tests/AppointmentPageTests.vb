@@ -3,10 +3,10 @@ Imports System.Net.Http
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Two dialysis machines and a scanner of hospital TH, scheduled from today to 2031, with bookings and blocks on TestDate.</summary>
+''' <summary>Two dialysis machines and a scanner of hospital TH, scheduled from today for 60 days, with bookings and blocks on TestDate, 30 days on.</summary>
 Public Class TestData
     Implements IDisposable
-    Public Const TestDate As String = "15/01/2031"
+    Public Shared ReadOnly TestDate As String = Date.Today.AddDays(30).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
 
     Private Const Clear As String =
         "WITH b AS (DELETE FROM bookings WHERE eq_code IN ('TD01','TD02') RETURNING dv_slno) DELETE FROM dialysis_visits WHERE dv_slno IN (SELECT dv_slno FROM b);" &
@@ -17,14 +17,14 @@ Public Class TestData
         Sql(Clear &
             "INSERT INTO machines VALUES ('TD01','TEST MACHINE ONE','D','TH'), ('TD02','TEST MACHINE TWO','D','TH'), ('TX01','TEST SCANNER','X','TH');" &
             "INSERT INTO machine_schedules (eq_code, from_date, to_date, from_time, to_time, break_start, break_end, slot_minutes) VALUES" &
-            " ('TD01', CURRENT_DATE, '2031-12-31', '08:00', '13:00', '11:00', '12:00', 30), ('TD02', CURRENT_DATE, '2031-12-31', '09:00', '12:00', '11:00', '12:00', 60);" &
+            " ('TD01', CURRENT_DATE, CURRENT_DATE + 60, '08:00', '13:00', '11:00', '12:00', 30), ('TD02', CURRENT_DATE, CURRENT_DATE + 60, '09:00', '12:00', '11:00', '12:00', 60);" &
             "INSERT INTO dialysis_visits (pt_no, dvc_pendtest) VALUES ('TP1', 'Y');" &
             "INSERT INTO bookings (eq_code, dv_slno, book_date, from_time, to_time, pt_no, ip_no, dbc_ptname, dbc_confirm, dbc_mark, dbc_bookcancel) VALUES" &
-            " ('TD01', currval('dialysis_visits_dv_slno_seq'), '2031-01-15', '08:30', '09:00', 'TP1', 'IP9', 'ANN LEE', 'Y', 'Y', 'N')," &
-            " ('TD01', currval('dialysis_visits_dv_slno_seq'), '2031-01-15', '12:00', '12:30', 'TP1', NULL, 'ANN LEE', 'N', NULL, 'Y')," &
-            " ('TD02', currval('dialysis_visits_dv_slno_seq'), '2031-01-15', '09:00', '10:00', NULL, NULL, 'BOB RAY', 'N', NULL, 'N');" &
+            " ('TD01', currval('dialysis_visits_dv_slno_seq'), CURRENT_DATE + 30, '08:30', '09:00', 'TP1', 'IP9', 'ANN LEE', 'Y', 'Y', 'N')," &
+            " ('TD01', currval('dialysis_visits_dv_slno_seq'), CURRENT_DATE + 30, '12:00', '12:30', 'TP1', NULL, 'ANN LEE', 'N', NULL, 'Y')," &
+            " ('TD02', currval('dialysis_visits_dv_slno_seq'), CURRENT_DATE + 30, '09:00', '10:00', NULL, NULL, 'BOB RAY', 'N', NULL, 'N');" &
             "INSERT INTO slot_blocks (eq_code, block_date, from_time, to_time, remarks, block_cancel) VALUES" &
-            " ('TD01', '2031-01-15', '10:00', '10:30', 'PUMP SERVICE', 'N'), ('TD02', '2031-01-15', '10:00', '11:00', 'CANCELLED BLOCK', 'Y');" &
+            " ('TD01', CURRENT_DATE + 30, '10:00', '10:30', 'PUMP SERVICE', 'N'), ('TD02', CURRENT_DATE + 30, '10:00', '11:00', 'CANCELLED BLOCK', 'Y');" &
             "INSERT INTO user_menu_rights VALUES ('TH', 'TU', 'DL', 'CREATEAPP'), ('TH', 'TU', 'DL', 'VIEWAPP'), ('TH', 'TU', 'XX', 'CANCELAPP'), ('TH', 'OTHER', 'DL', 'EDITAPP');")
     End Sub
 
@@ -109,12 +109,12 @@ Public Class AppointmentPageTests
     Public Sub Schedule_EmptyOrUnreadableDate_MeansToday()
         Dim today As String = "id='txtCurDate' value='" & Date.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "'"
         Assert.Contains(today, Schedule(SignedIn(), "", "TD01")("MainData"))
-        Assert.Contains(today, Schedule(Client, "31/02/2031", "TD01")("MainData"))
+        Assert.Contains(today, Schedule(Client, "31/02/2030", "TD01")("MainData"))
     End Sub
 
     <Fact>
     Public Sub Schedule_DateWithNoSchedule_AnswersNull()
-        Assert.Null(Schedule(SignedIn(), "15/01/2032", "TD01,TD02"))
+        Assert.Null(Schedule(SignedIn(), Date.Today.AddDays(90).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture), "TD01,TD02"))
     End Sub
 
     <Fact>
