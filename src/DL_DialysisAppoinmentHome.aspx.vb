@@ -388,6 +388,7 @@ Partial Class DL_DialysisAppoinmentHome
                         If Not IsDBNull(drc("ScheduleTitle")) Then sbHtml.AppendLine("<div class='SchTitleDiv'>" & HttpUtility.HtmlEncode(Trim(drc("ScheduleTitle"))) & "</div>")
                         While dt <= drc("ToTime")
                             sMachineCode = ""
+                            nRowPointer = 1
                             nATime += 1
                             sMachineCode = "[AB_DoctorCode]='" & dv.DoCode & "' and "
                             sMachineCode &= Val(dt.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [AB_AppNFrom] and "
