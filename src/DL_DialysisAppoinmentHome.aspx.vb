@@ -47,20 +47,20 @@ Partial Class DL_DialysisAppoinmentHome
         Dim intcount As Integer = 0, TMMinutes As Integer = 0, TMUnit As Integer = 0
         Dim nCurrentPage As Integer = 0, nDisplayCount As Integer = 0
         Dim SchCount As Integer = 0, EndPointer As Integer = 0
-        Dim strMachines As String = ""
+        Dim strAttributes As String = ""
         Dim Appidx As Integer = 0
-        Dim sMachineCode As String = ""
+        Dim sFilter As String = ""
         Dim objMnu As New MenuBLL
         Dim dtMenuData As New DataTable
-        Dim sdate As String = ""
-        Dim slotduration As Integer = 27
+        Dim sMachineCodes As String = ""
+        Dim slotheight As Integer = 27
         Dim BreakSlotcount As Integer = 1
         Dim bBlocked As Boolean = False
-        Dim ColumnDivider As IFormatProvider = CultureInfo.CreateSpecificCulture("en-GB").DateTimeFormat
+        Dim GBDateFormat As IFormatProvider = CultureInfo.CreateSpecificCulture("en-GB").DateTimeFormat
         Dim ival As Integer
         Dim FormatDate As String
-        Dim machine As String
-        Dim sFilter As String
+        Dim sBlockRemarks As String
+        Dim sPatientName As String
         Dim EditActions As String, intAddNewApp As Integer, intEditApp As Integer, intViewApp As Integer, intCancelApp As Integer, intPrint As Integer, intAppArrival As Integer, _
             intAppBlock As Integer, intAppUnblock As Integer, intAppCCP As Integer
         Dim blkclass As String, strLblRsn As String, IoLable As String
@@ -120,14 +120,14 @@ Partial Class DL_DialysisAppoinmentHome
                         Appidx = Appidx + 1
                         FormatDate = String.Format("{0} {1}", Format(dDate, "dd/MM/yyyy"), dt.ToString("HH:mm", CultureInfo.InvariantCulture))
 
-                        dtMCFrom = Convert.ToDateTime(FormatDate, ColumnDivider)
+                        dtMCFrom = Convert.ToDateTime(FormatDate, GBDateFormat)
                         dtMCTo = dtMCFrom.AddMinutes(dv("SlotDuation"))
 
-                        sMachineCode = "[EQ_CODE]='" & dv("MachineCode").ToString & "' and "
-                        sMachineCode &= Val(dtMCFrom.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
-                        sMachineCode &= Val(dtMCTo.ToString("HHmm", CultureInfo.InvariantCulture)) & " <= [ApBk_AppNTo] and "
-                        sMachineCode &= "[BLOCK_CANCEL]='N'"
-                        drAppBlk = dtAppBlock.Select(sMachineCode)
+                        sFilter = "[EQ_CODE]='" & dv("MachineCode").ToString & "' and "
+                        sFilter &= Val(dtMCFrom.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
+                        sFilter &= Val(dtMCTo.ToString("HHmm", CultureInfo.InvariantCulture)) & " <= [ApBk_AppNTo] and "
+                        sFilter &= "[BLOCK_CANCEL]='N'"
+                        drAppBlk = dtAppBlock.Select(sFilter)
 
                         If drAppBlk.Count > 0 Then
                             bBlocked = True
@@ -135,21 +135,21 @@ Partial Class DL_DialysisAppoinmentHome
                             TMUnit = CInt(TMMinutes / dv("SlotDuation"))
                             BreakSlotcount = TMUnit
                             strLblRsn = ""
-                            machine = drAppBlk(0)("REMARKS").ToString
-                            strMachines += " data-mode='B'"
-                            strMachines += " data-date='" & objGen.GetDateString(dDate, "dd/MM/yyyy") & "'"
-                            strMachines += " data-ecod='" & dv("MachineCode").ToString & "'"
-                            strMachines += " data-doc='" & HttpUtility.HtmlEncode(StrConv(dv("MachineName"), VbStrConv.ProperCase)) & "'"
-                            strMachines += " data-app='" & drAppBlk(0)("EQ_BLOCK_NO").ToString & "'"
-                            strMachines += (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "-" & dv("SlotDuation").ToString & "'")
-                            strMachines += " data-token='" & Appidx & "'"
-                            strMachines += " data-rights='" & EditActions & "'"
+                            sBlockRemarks = drAppBlk(0)("REMARKS").ToString
+                            strAttributes += " data-mode='B'"
+                            strAttributes += " data-date='" & objGen.GetDateString(dDate, "dd/MM/yyyy") & "'"
+                            strAttributes += " data-ecod='" & dv("MachineCode").ToString & "'"
+                            strAttributes += " data-doc='" & HttpUtility.HtmlEncode(StrConv(dv("MachineName"), VbStrConv.ProperCase)) & "'"
+                            strAttributes += " data-app='" & drAppBlk(0)("EQ_BLOCK_NO").ToString & "'"
+                            strAttributes += (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "-" & dv("SlotDuation").ToString & "'")
+                            strAttributes += " data-token='" & Appidx & "'"
+                            strAttributes += " data-rights='" & EditActions & "'"
                             If dDate <= Date.Now.Date Then
-                                strMachines &= " data-Today='T'"
+                                strAttributes &= " data-Today='T'"
                             Else
-                                strMachines &= " data-Today='N'"
+                                strAttributes &= " data-Today='N'"
                             End If
-                            If TMUnit > 1 Then strMachines += " style='height:" & CStr(((slotduration * TMUnit) - 14)) & "px;'"
+                            If TMUnit > 1 Then strAttributes += " style='height:" & CStr(((slotheight * TMUnit) - 14)) & "px;'"
                             blkclass = "appblock WCPer "
                             If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & CType(drAppBlk(0)("EQ_BLOCKTOTIME"), Date).ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, dtBlkTo) Then
                                 dtBlkTo = dtBlkTo.AddMinutes(dv("SlotDuation"))
@@ -157,29 +157,29 @@ Partial Class DL_DialysisAppoinmentHome
                                     blkclass += " UnBlockEvent"
                                 End If
                             End If
-                            sbHtml.AppendLine("<div id='Blk" & ival & "_" & dv("MachineCode").ToString & "' " & strMachines & " class='" & blkclass & "'  >" & strLblRsn & "<span class='AppTime'>" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "</span> - " & HttpUtility.HtmlEncode(StrConv(machine, VbStrConv.ProperCase)) & " ")
+                            sbHtml.AppendLine("<div id='Blk" & ival & "_" & dv("MachineCode").ToString & "' " & strAttributes & " class='" & blkclass & "'  >" & strLblRsn & "<span class='AppTime'>" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "</span> - " & HttpUtility.HtmlEncode(StrConv(sBlockRemarks, VbStrConv.ProperCase)) & " ")
                             sbHtml.AppendLine("</div>")
                             If TMUnit > 1 Then
                                 Appidx = Appidx + TMUnit
                             End If
-                            strMachines = ""
+                            strAttributes = ""
                         ElseIf dt >= dv("BreakStartTime") And dt < dv("BreakEndTime") Then
                             bBlocked = True
                             TMMinutes = CInt(DateDiff(DateInterval.Minute, CDate(dv("BreakStartTime")), CDate(dv("BreakEndTime"))))
                             TMUnit = CInt(TMMinutes / dv("SlotDuation"))
                             BreakSlotcount = TMUnit
                             If TMUnit > 1 Then Appidx = Appidx + TMUnit
-                            strMachines = ""
+                            strAttributes = ""
                             If TMUnit > 1 Then
-                                strMachines = " style='height:" & CStr(((slotduration * TMUnit) - 12)) & "px;'"
+                                strAttributes = " style='height:" & CStr(((slotheight * TMUnit) - 12)) & "px;'"
                             End If
-                            sbHtml.AppendLine("<div class='blue WCPer' " & strMachines & ">" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & " - Break</div>")
+                            sbHtml.AppendLine("<div class='blue WCPer' " & strAttributes & ">" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & " - Break</div>")
                         Else
-                            sMachineCode = "[EQ_CODE]='" & dv("MachineCode").ToString & "' and "
-                            sMachineCode &= Val(dtMCFrom.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
-                            sMachineCode &= Val(dtMCTo.ToString("HHmm", CultureInfo.InvariantCulture)) & " <= [ApBk_AppNTo]  "
-                            sMachineCode &= " and [DBC_BOOKCANCEL]='N'"
-                            dr = dtApp.Select(sMachineCode)
+                            sFilter = "[EQ_CODE]='" & dv("MachineCode").ToString & "' and "
+                            sFilter &= Val(dtMCFrom.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [ApBk_AppNFrom] and "
+                            sFilter &= Val(dtMCTo.ToString("HHmm", CultureInfo.InvariantCulture)) & " <= [ApBk_AppNTo]  "
+                            sFilter &= " and [DBC_BOOKCANCEL]='N'"
+                            dr = dtApp.Select(sFilter)
                             If dr.Count > 0 Then
                                 bBlocked = True
                                 TMMinutes = CInt(DateDiff(DateInterval.Minute, CDate(dr(0)("DBD_BOOKFRMTIME")), CDate(dr(0)("DBD_BOOKTOTIME"))))
@@ -189,27 +189,27 @@ Partial Class DL_DialysisAppoinmentHome
                                 If dr(0)("DBC_CONFIRM") = "Y" Then
                                     strLblRsn = "<img src='../img/confirm.png' border='0'  class='Confirmed' />"
                                 End If
-                                sFilter = dr(0)("DBC_PTNAME").ToString
-                                strMachines &= (" data-mode='AS'")
-                                strMachines += " data-date='" & objGen.GetDateString(dDate, "dd/MM/yyyy") & "'"
-                                strMachines += " data-ecod='" & dv("MachineCode").ToString & "'"
-                                strMachines += " data-doc='" & HttpUtility.HtmlEncode(StrConv(dv("MachineName"), VbStrConv.ProperCase)) & "'"
-                                strMachines += " data-app='" & dr(0)("DBN_SLNO").ToString & "'"
-                                strMachines += (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "-" & dv("SlotDuation").ToString & "'")
-                                strMachines += " data-token='" & Appidx & "'"
-                                strMachines &= " data-arrived='" & dr(0)("DBC_MARK") & "'"
-                                strMachines += " data-rights='" & EditActions & "'"
+                                sPatientName = dr(0)("DBC_PTNAME").ToString
+                                strAttributes &= (" data-mode='AS'")
+                                strAttributes += " data-date='" & objGen.GetDateString(dDate, "dd/MM/yyyy") & "'"
+                                strAttributes += " data-ecod='" & dv("MachineCode").ToString & "'"
+                                strAttributes += " data-doc='" & HttpUtility.HtmlEncode(StrConv(dv("MachineName"), VbStrConv.ProperCase)) & "'"
+                                strAttributes += " data-app='" & dr(0)("DBN_SLNO").ToString & "'"
+                                strAttributes += (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "-" & dv("SlotDuation").ToString & "'")
+                                strAttributes += " data-token='" & Appidx & "'"
+                                strAttributes &= " data-arrived='" & dr(0)("DBC_MARK") & "'"
+                                strAttributes += " data-rights='" & EditActions & "'"
 
                                 If dDate <= Date.Now.Date Then
-                                    strMachines &= " data-Today='T'"
+                                    strAttributes &= " data-Today='T'"
                                 Else
-                                    strMachines &= " data-Today='N'"
+                                    strAttributes &= " data-Today='N'"
                                 End If
                                 Dim dtDialysisInfo As New DataTable
                                 dtDialysisInfo = objDiaBLL.GetDialysisVisits(CStr(dr(0)("DV_SLNO")), "")
-                                strMachines &= " data-Dvslno='" & dr(0)("DV_SLNO") & "'"
-                                strMachines &= " data-PtNo='" & dr(0)("PT_NO") & "'"
-                                strMachines &= " data-PrReq='" & dtDialysisInfo.Rows(0)("DVC_PENDTEST") & "'"
+                                strAttributes &= " data-Dvslno='" & dr(0)("DV_SLNO") & "'"
+                                strAttributes &= " data-PtNo='" & dr(0)("PT_NO") & "'"
+                                strAttributes &= " data-PrReq='" & dtDialysisInfo.Rows(0)("DVC_PENDTEST") & "'"
 
                                 If Not IsDBNull(dr(0)("DBC_MARK")) Then
                                     If dr(0)("DBC_MARK") = "Y" Then
@@ -219,7 +219,7 @@ Partial Class DL_DialysisAppoinmentHome
                                 If dr(0)("DBC_EMERGENCYMARK") = "Y" Then
                                     strLblRsn &= "<img src='../img/emergency.png' border='0'   />"
                                 End If
-                                If TMUnit > 1 Then strMachines += " style='height:" & CStr(((slotduration * TMUnit) - 14)) & "px;'"
+                                If TMUnit > 1 Then strAttributes += " style='height:" & CStr(((slotheight * TMUnit) - 14)) & "px;'"
                                 blkclass = "AppEditSlot app WCPer "
                                 If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & dt.ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, dtAppTo) Then
                                     dtAppTo = dtAppTo.AddMinutes(CDbl(dv("SlotDuation")))
@@ -234,37 +234,37 @@ Partial Class DL_DialysisAppoinmentHome
                                 End If
                                 IoLable = ""
                                 If Not IsDBNull(dr(0)("IP_NO")) Then IoLable = "---- <div class='IOButtonLeft'>IP</div>"
-                                sbHtml.AppendLine("<div id='AppNewSlot" & ival & "_" & dv("MachineCode").ToString & "' " & strMachines & " class='" & blkclass & "'  >" & strLblRsn & "<span class='AppTime'>" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "</span> - " & HttpUtility.HtmlEncode(StrConv(sFilter, VbStrConv.ProperCase)) & IoLable & " ")
+                                sbHtml.AppendLine("<div id='AppNewSlot" & ival & "_" & dv("MachineCode").ToString & "' " & strAttributes & " class='" & blkclass & "'  >" & strLblRsn & "<span class='AppTime'>" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "</span> - " & HttpUtility.HtmlEncode(StrConv(sPatientName, VbStrConv.ProperCase)) & IoLable & " ")
                                 sbHtml.AppendLine("</div>")
                                 If TMUnit > 1 Then
                                     Appidx = Appidx + TMUnit
                                 End If
-                                strMachines = ""
+                                strAttributes = ""
 
                             Else
                                 bBlocked = False
                                 blkclass = "AppNewSlot gray WCPer"
-                                strMachines &= " data-mode='F'"
-                                strMachines += " data-date='" & objGen.GetDateString(dDate, "dd/MM/yyyy") & "'"
-                                strMachines += " data-ecod='" & dv("MachineCode").ToString & "'"
-                                strMachines += " data-doc='" & HttpUtility.HtmlEncode(StrConv(dv("MachineName"), VbStrConv.ProperCase)) & "'"
-                                strMachines += (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "-" & dv("SlotDuation").ToString & "'")
-                                strMachines += " data-token='" & Appidx & "'"
-                                strMachines += " data-rights='" & EditActions & "'"
+                                strAttributes &= " data-mode='F'"
+                                strAttributes += " data-date='" & objGen.GetDateString(dDate, "dd/MM/yyyy") & "'"
+                                strAttributes += " data-ecod='" & dv("MachineCode").ToString & "'"
+                                strAttributes += " data-doc='" & HttpUtility.HtmlEncode(StrConv(dv("MachineName"), VbStrConv.ProperCase)) & "'"
+                                strAttributes += (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "-" & dv("SlotDuation").ToString & "'")
+                                strAttributes += " data-token='" & Appidx & "'"
+                                strAttributes += " data-rights='" & EditActions & "'"
                                 If dDate <= Date.Now.Date Then
-                                    strMachines &= " data-Today='T'"
+                                    strAttributes &= " data-Today='T'"
                                 Else
-                                    strMachines &= " data-Today='N'"
+                                    strAttributes &= " data-Today='N'"
                                 End If
                                 If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & dt.ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, CheckSchstDate) Then
                                     If CheckSchstDate >= DateTime.Now Then blkclass += " NewEvent"
                                 End If
-                                sbHtml.AppendLine("<div id='AppNewSlot" & ival & "_" & dv("MachineCode").ToString & "' " & strMachines & " class='" & blkclass & "'  >" & dt.ToString("HH:mm", CultureInfo.InvariantCulture))
+                                sbHtml.AppendLine("<div id='AppNewSlot" & ival & "_" & dv("MachineCode").ToString & "' " & strAttributes & " class='" & blkclass & "'  >" & dt.ToString("HH:mm", CultureInfo.InvariantCulture))
                                 sbHtml.AppendLine("</div>")
                                 BreakSlotcount = 1 'reset break slot
                             End If
                         End If
-                        strMachines = ""
+                        strAttributes = ""
                     Next
                     sbHtml.AppendLine("<div class='WCPer'></div>")
                     sbHtml.AppendLine("<input type='hidden' id='txtCurPage' value='" & nCurrentPage & "'/>")
@@ -274,12 +274,12 @@ Partial Class DL_DialysisAppoinmentHome
 
                     sbHtml.AppendLine(" </div>")
                 End If
-                sdate &= dv("MachineCode").ToString & ","
+                sMachineCodes &= dv("MachineCode").ToString & ","
 
             Next
 
-            sdate = sdate.Remove(sdate.Length - 1)
-            sbRightHtml.AppendLine(FillAppSummary(dtApp, dDate, dDate, sdate))
+            sMachineCodes = sMachineCodes.Remove(sMachineCodes.Length - 1)
+            sbRightHtml.AppendLine(FillAppSummary(dtApp, dDate, dDate, sMachineCodes))
 
             rtnDictionary = New Dictionary(Of String, String)
             rtnDictionary.Add("MainData", sbHtml.ToString())
