@@ -311,10 +311,10 @@ Partial Class DL_DialysisAppoinmentHome
         Dim dtSchedules As New DataTable
         Dim dtApp As New DataTable
         Dim dt As DateTime
-        Dim dtMCTo As DateTime
+        Dim dtBlkTo As DateTime
         Dim dDate As DateTime
         Dim sClmVal As String = ""
-        Dim lCurrentPage As List(Of DoctorDto) = New List(Of DoctorDto)
+        Dim lDoctors As List(Of DoctorDto) = New List(Of DoctorDto)
         Dim objDocBLL As New DoctorBLL
         Dim objAppBlockBLL As New AppBlockBLL
         Dim dtAppBlock As New DataTable
@@ -322,7 +322,7 @@ Partial Class DL_DialysisAppoinmentHome
         Dim nRows As Integer = 0
         Dim nATime As Integer = 1
         Dim nCols As Integer = 0
-        Dim nDurationBetweenSch As Integer = 27
+        Dim nSlotHeight As Integer = 27
         Dim bSchFound As Boolean = False
         Dim lSchSTime As Long = 0
         Dim lSchETime As Long = 0
@@ -334,9 +334,9 @@ Partial Class DL_DialysisAppoinmentHome
         Dim nPageSize As Integer
         Dim nRowPointer As Integer
         Dim nSlotTimeDuration As Integer
-        Dim FormatDate As String
+        Dim sAttributes As String
+        Dim sClass As String
         Dim sFilter As String
-        Dim sMachineCode As String
         Dim drAppBlk As DataRow()
         Try
             nPageSize = nDisplayCount
@@ -358,21 +358,21 @@ Partial Class DL_DialysisAppoinmentHome
                         objDocDto.DocName = dv("DocName")
                         objDocDto.Speciality = dv("Speciality")
                         sClmVal = objDocDto.DoCode
-                        lCurrentPage.Add(objDocDto)
+                        lDoctors.Add(objDocDto)
                     End If
                 Next
             Else
                 Dim ObjDoc As New DoctorDto
                 Dim objcriteria As New Criteria
                 objcriteria.Add("DoCode", "IN", "'" & sMachines.Replace(",", "','") & "'", "")
-                lCurrentPage = objDocBLL.Retrieve(objcriteria)
+                lDoctors = objDocBLL.Retrieve(objcriteria)
 
             End If
 
-            nRows = lCurrentPage.Count
+            nRows = lDoctors.Count
             sbHtml.Append("<div style='width:100%; overflow:auto'>")
             nCols = 0
-            For Each dv As DoctorDto In lCurrentPage
+            For Each dv As DoctorDto In lDoctors
                 nCols += 1
                 If nCols >= ((nCurrentPage * nPageSize) + 1) And nCols < ((nCurrentPage * nPageSize) + 1 + nPageSize) Then
                     nEnd = CType(IIf(nRows < nPageSize, nRows, nPageSize), Integer)
@@ -387,40 +387,40 @@ Partial Class DL_DialysisAppoinmentHome
                         dt = CDate(drc("fromTime"))
                         If Not IsDBNull(drc("ScheduleTitle")) Then sbHtml.AppendLine("<div class='SchTitleDiv'>" & HttpUtility.HtmlEncode(Trim(drc("ScheduleTitle"))) & "</div>")
                         While dt <= drc("ToTime")
-                            sMachineCode = ""
+                            sFilter = ""
                             nRowPointer = 1
                             nATime += 1
-                            sMachineCode = "[AB_DoctorCode]='" & dv.DoCode & "' and "
-                            sMachineCode &= Val(dt.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [AB_AppNFrom] and "
-                            sMachineCode &= Val(dt.ToString("HHmm", CultureInfo.InvariantCulture)) & " <= [AB_AppNTo] "
-                            drAppBlk = dtAppBlock.Select(sMachineCode)
+                            sFilter = "[AB_DoctorCode]='" & dv.DoCode & "' and "
+                            sFilter &= Val(dt.ToString("HHmm", CultureInfo.InvariantCulture)) & " >= [AB_AppNFrom] and "
+                            sFilter &= Val(dt.ToString("HHmm", CultureInfo.InvariantCulture)) & " <= [AB_AppNTo] "
+                            drAppBlk = dtAppBlock.Select(sFilter)
 
                             If drAppBlk.Count > 0 Then
                                 nSlotTimeDuration = CInt(DateDiff(DateInterval.Minute, CDate(drAppBlk(0)("AB_AppFrom")), CDate(drAppBlk(0)("AB_AppTo"))))
                                 nRowPointer = CInt(nSlotTimeDuration / drc("SlotDuation") + 1)
-                                FormatDate = " data-date='" & drc("datestring") & "'"
-                                FormatDate &= " data-doc='" & drc("DocCode") & "'"
-                                FormatDate &= (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "'")
-                                FormatDate &= " data-Sch='" & drc("ScheduleCode") & "'"
-                                FormatDate &= " data-mode='B'"
-                                FormatDate &= (" data-app='" & drAppBlk(0)("APBLK_NO") & "'")
-                                FormatDate &= (" id='divSlot" & dDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & dt.ToString("HHmm", CultureInfo.InvariantCulture) & nATime & nCols & "'")
-                                FormatDate &= " data-token='" & nATime & "'"
-                                If nRowPointer > 1 Then FormatDate &= " style='height:" & CStr(((nDurationBetweenSch * nRowPointer) - 14)) & "px;'"
-                                sFilter = "appblock WCPer "
+                                sAttributes = " data-date='" & drc("datestring") & "'"
+                                sAttributes &= " data-doc='" & drc("DocCode") & "'"
+                                sAttributes &= (" data-slot='" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "'")
+                                sAttributes &= " data-Sch='" & drc("ScheduleCode") & "'"
+                                sAttributes &= " data-mode='B'"
+                                sAttributes &= (" data-app='" & drAppBlk(0)("APBLK_NO") & "'")
+                                sAttributes &= (" id='divSlot" & dDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & dt.ToString("HHmm", CultureInfo.InvariantCulture) & nATime & nCols & "'")
+                                sAttributes &= " data-token='" & nATime & "'"
+                                If nRowPointer > 1 Then sAttributes &= " style='height:" & CStr(((nSlotHeight * nRowPointer) - 14)) & "px;'"
+                                sClass = "appblock WCPer "
                                 If UserMenuAccessRight.Delete Then
-                                    If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & CType(drAppBlk(0)("AB_AppTo"), Date).ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, dtMCTo) Then
+                                    If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & CType(drAppBlk(0)("AB_AppTo"), Date).ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, dtBlkTo) Then
 
-                                        dtMCTo = dtMCTo.AddMinutes(drc("SlotDuation"))
-                                        If dtMCTo >= DateTime.Now Then
-                                            sFilter &= " UnBlockEvent"
+                                        dtBlkTo = dtBlkTo.AddMinutes(drc("SlotDuation"))
+                                        If dtBlkTo >= DateTime.Now Then
+                                            sClass &= " UnBlockEvent"
                                         End If
                                     End If
                                 End If
-                                sbHtml.AppendLine("<div " & FormatDate & " class='" & sFilter & "'>" & "<span class='AppTime'>" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "</span> - " & HttpUtility.HtmlEncode(drAppBlk(0)("AB_BlockRemarks").ToString))
+                                sbHtml.AppendLine("<div " & sAttributes & " class='" & sClass & "'>" & "<span class='AppTime'>" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & "</span> - " & HttpUtility.HtmlEncode(drAppBlk(0)("AB_BlockRemarks").ToString))
                                 sbHtml.AppendLine("</div>")
                                 If nRowPointer > 1 Then nATime = nATime + nRowPointer - 1
-                                FormatDate = ""
+                                sAttributes = ""
                             End If
                             If nRowPointer = 0 Then nRowPointer = 1
                             dt = dt.AddMinutes(drc("SlotDuation") * nRowPointer)
