@@ -115,7 +115,7 @@ Partial Class DL_DialysisAppoinmentHome
                     TMMinutes = CInt(DateDiff(DateInterval.Minute, CDate(dv("FromTime")), CDate(dv("ToTime"))))
                     TMUnit = CInt(TMMinutes / dv("SlotDuation"))
                     For ival = 0 To TMUnit - 1
-                        If Not ival = 0 Then dt = dt.AddMinutes(CDbl(dv("SlotDuation") * BreakSlotcount))
+                        If Not ival = 0 Then dt = dt.AddMinutes(dv("SlotDuation") * BreakSlotcount)
                         If dt >= dv("ToTime") Then Exit For
                         Appidx = Appidx + 1
                         FormatDate = String.Format("{0} {1}", Format(dDate, "dd/MM/yyyy"), dt.ToString("HH:mm", CultureInfo.InvariantCulture))
@@ -149,7 +149,7 @@ Partial Class DL_DialysisAppoinmentHome
                             Else
                                 strAttributes &= " data-Today='N'"
                             End If
-                            If TMUnit > 1 Then strAttributes += " style='height:" & CStr(((slotheight * TMUnit) - 14)) & "px;'"
+                            If TMUnit > 1 Then strAttributes += " style='height:" & (slotheight * TMUnit - 14) & "px;'"
                             blkclass = "appblock WCPer "
                             If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & CType(drAppBlk(0)("EQ_BLOCKTOTIME"), Date).ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, dtBlkTo) Then
                                 dtBlkTo = dtBlkTo.AddMinutes(dv("SlotDuation"))
@@ -171,7 +171,7 @@ Partial Class DL_DialysisAppoinmentHome
                             If TMUnit > 1 Then Appidx = Appidx + TMUnit
                             strAttributes = ""
                             If TMUnit > 1 Then
-                                strAttributes = " style='height:" & CStr(((slotheight * TMUnit) - 12)) & "px;'"
+                                strAttributes = " style='height:" & (slotheight * TMUnit - 12) & "px;'"
                             End If
                             sbHtml.AppendLine("<div class='blue WCPer' " & strAttributes & ">" & dt.ToString("HH:mm", CultureInfo.InvariantCulture) & " - Break</div>")
                         Else
@@ -219,10 +219,10 @@ Partial Class DL_DialysisAppoinmentHome
                                 If dr(0)("DBC_EMERGENCYMARK") = "Y" Then
                                     strLblRsn &= "<img src='../img/emergency.png' border='0'   />"
                                 End If
-                                If TMUnit > 1 Then strAttributes += " style='height:" & CStr(((slotheight * TMUnit) - 14)) & "px;'"
+                                If TMUnit > 1 Then strAttributes += " style='height:" & (slotheight * TMUnit - 14) & "px;'"
                                 blkclass = "AppEditSlot app WCPer "
                                 If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & dt.ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, dtAppTo) Then
-                                    dtAppTo = dtAppTo.AddMinutes(CDbl(dv("SlotDuation")))
+                                    dtAppTo = dtAppTo.AddMinutes(dv("SlotDuation"))
                                     If dtAppTo >= DateTime.Now Then
                                         blkclass += " EditEvent"
                                     End If
@@ -406,7 +406,7 @@ Partial Class DL_DialysisAppoinmentHome
                                 sAttributes &= (" data-app='" & drAppBlk(0)("APBLK_NO") & "'")
                                 sAttributes &= (" id='divSlot" & dDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & dt.ToString("HHmm", CultureInfo.InvariantCulture) & nATime & nCols & "'")
                                 sAttributes &= " data-token='" & nATime & "'"
-                                If nRowPointer > 1 Then sAttributes &= " style='height:" & CStr(((nSlotHeight * nRowPointer) - 14)) & "px;'"
+                                If nRowPointer > 1 Then sAttributes &= " style='height:" & (nSlotHeight * nRowPointer - 14) & "px;'"
                                 sClass = "appblock WCPer "
                                 If UserMenuAccessRight.Delete Then
                                     If DateTime.TryParseExact(dDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " " & CType(drAppBlk(0)("AB_AppTo"), Date).ToString("HH:mm:ss", CultureInfo.InvariantCulture), "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, dtBlkTo) Then
